@@ -6,8 +6,8 @@ Imports System.Windows.Forms.DataVisualization.Charting
 Partial Public Class TSeriesPCHost
     Inherits System.Windows.Forms.Form
 
-    Public SWR_Log_ScaleValue_List(,) As Double
-    Private Chart1DispOptRange() As Chart1ScaleStruct
+    Public SWR_Log_ScaleValue_List(,) As Double = {{1, 100, 2, 1}, {1, 20, 2, 1}, {1, 10, 1, 1}, {1, 5, 1, 0.5}, {1, 3, 1, 0.2}}
+    Private Chart1DispOptRange(5) As Chart1ScaleStruct
     Private csv_Reading_F As Boolean
     Private Number_of_Data_Points As Integer
     Private Chart1MouseX As Integer
@@ -21,7 +21,7 @@ Partial Public Class TSeriesPCHost
     Private FreqTable() As FreqTableStruct
     Private FreqTableLength As Integer
     Private XAxisInterval As Integer
-    Public Band() As Band_Structure
+    Public Band(1) As Band_Structure
     Public b_index As band_index
 
     Friend WithEvents TabControl1 As System.Windows.Forms.TabControl
@@ -158,9 +158,9 @@ Partial Public Class TSeriesPCHost
             Label15.Text = ""
             Select Case Chart1DisplayOption
                 Case Chart1DisOpt.SWR
-                    Label11.Text = "SWR = " & DirectCast(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00")
+                    Label11.Text = "SWR = " & CType(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00")
                 Case Chart1DisOpt.IMPEDANCE
-                    Label11.Text = "|Z| = " & DirectCast(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00") & " Ω"
+                    Label11.Text = "|Z| = " & CType(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00") & " Ω"
                 Case Chart1DisOpt.RESISTANCE
                     Show_R_n_X(x_val)
                 Case Chart1DisOpt.REACTANCE

@@ -260,7 +260,7 @@ Partial Public Class TSeriesPCHost
 
                 ElseIf Hz_rdBtn.Checked = True Then
 
-                    TempFreq = TempFreq / 1000000
+                    TempFreq = TempFreq * 1000
 
                     Label12.Text = "Freq:  " & TempFreq.ToString & "Hz"
 

@@ -16,7 +16,7 @@ Partial Public Class TSeriesPCHost
 
 #Region "Constant"
 
-    Private OverRangeString As String
+    Private OverRangeString As String = "Over Range"
 
     'Message Box
 
@@ -26,7 +26,7 @@ Partial Public Class TSeriesPCHost
 
 #Region "Global Variable"
     '------- Global Variable -------
-    Private DeviceDetectObj As DeviceDetect
+    Private DeviceDetectObj As New DeviceDetect
 
     ''' <summary>
     ''' Replies are compared with these exact strings after Trim.
@@ -41,7 +41,7 @@ Partial Public Class TSeriesPCHost
     Private SoftwareName As String
 
     ' config.ini
-    Public C_Number_of_Data_Points As Integer
+    Public C_Number_of_Data_Points As Integer = NumOfDataPointList(ModelNum.T100)
 
 
     'Constant
@@ -164,10 +164,10 @@ Partial Public Class TSeriesPCHost
     End Structure
 
     Public Enum EnumThState As Integer
-        Standby
+        Sleep
         Initial
-        GetData
-        UpdateUI
+        InitialSweep
+        UpdateChart
     End Enum
 
     Public Structure FreqTableStruct

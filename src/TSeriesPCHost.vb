@@ -62,13 +62,67 @@ Partial Public Class TSeriesPCHost
     '   Msgbox Title
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     Shared MSG_BOX_TITLE As String = "PC Host"
+
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    '   Model frequency limits, in kHz (the device takes at most six digits)
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    Const T100_VHF_Frequency_Lower_Limit As Integer = 136000
+    Const T100_VHF_Frequency_Upper_Limit As Integer = 174000
+    Const T101_VHF_Frequency_Lower_Limit As Integer = 136000
+    Const T101_VHF_Frequency_Upper_Limit As Integer = 174000
+    Const T101_UHF_Frequency_Lower_Limit As Integer = 400000
+    Const T101_UHF_Frequency_Upper_Limit As Integer = 520000
+    Const T200_VHF_Frequency_Upper_Limit As Integer = 200000
+
+    ' Active band limits; until a device is found they are the first model's (T100).
+    Dim VHF_Frequency_Lower_Limit As Integer = T100_VHF_Frequency_Lower_Limit
+    Dim VHF_Frequency_Upper_Limit As Integer = T100_VHF_Frequency_Upper_Limit
+    Dim UHF_Frequency_Lower_Limit As Integer = 400000
+    Dim UHF_Frequency_Upper_Limit As Integer = 470000
+    Dim VHF_Frequency_Step_Upper_Limit As Integer = 1000
+    Dim VHF_Frequency_Step_Lower_Limit As Integer = 25
+    Dim UHF_Frequency_Step_Upper_Limit As Integer = 1000
+    Dim UHF_Frequency_Step_Lower_Limit As Integer = 25
+
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    '   Chart 1 manual scales, one row per scroll bar step, row 0 the widest:
+    '   minimum, maximum, grid divisions, log minor grid interval
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    Shared SWR_ScaleValue_List(,) As Double = {{0, 20, 10, 1}, {0, 10, 10, 1}, {0, 5, 10, 1}, {0, 3, 6, 1}, {0, 2, 4, 1}}
+    Shared Z_ScaleValue_List(,) As Double = {{0, 1000, 10, 1}, {0, 500, 10, 1}, {0, 200, 8, 1}, {0, 100, 10, 1}, {0, 50, 10, 1}}
+    Shared R_ScaleValue_List(,) As Double = {{0, 1000, 10, 1}, {0, 500, 10, 1}, {0, 200, 8, 1}, {0, 100, 10, 1}, {0, 50, 10, 1}}
+    Shared X_ScaleValue_List(,) As Double = {{-1000, 1000, 10, 1}, {-500, 500, 10, 1}, {-200, 200, 8, 1}, {-100, 100, 10, 1}, {-50, 50, 10, 1}}
+    Shared RL_ScaleValue_List(,) As Double = {{-60, 0, 6, 1}, {-40, 0, 8, 1}, {-30, 0, 6, 1}, {-20, 0, 4, 1}, {-10, 0, 5, 1}}
+    Shared Phase_ScaleValue_List(,) As Double = {{-180, 180, 12, 1}, {-90, 90, 6, 1}, {-45, 45, 6, 1}}
+
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    '   Device, sweep thread and file state
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    Private serialport As String
+    Private serialport_tmp As String
+    Private DeviceList As New List(Of String)
+    Private trd As Thread
+    Private trd2 As Thread
+    Private endThread As Boolean
+    Private Data2Thread As Data2ThreadStruct
+    Private incoming As String
+    Private CurrDevice As String = ""
+    Private SoftwareVer As String
+    Private defaultPath As String
+    Private filePath As String
+    Private LastCenter_Value As String
+    Private LastSpan_Value As String
+    Private LastMaxPoint_Value As String
+    Private HalfStepUnit As Double
+    Private StepVal As Integer
+    Private Chart2DisplayOption As Chart2DisOpt
 #End Region
 #Region "TSeriesPCHost Initialize"
 
 
     '//	Form1_Load
     '// ===================================================================================
-    Private Sub TSeriesPCHost_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TSeriesPCHost_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Height = 794
 
         Panel2.Height = 742
@@ -87,6 +141,14 @@ Partial Public Class TSeriesPCHost
 
         Chart2.Series.Add("Caled")
         Chart2.Series.Item("Caled").ChartType = DataVisualization.Charting.SeriesChartType.Polar
+
+        With DeviceDetectObj
+            .DevDetFuncArr(DeviceDetect.DeviceDetectMode.NODEVICE) = AddressOf NoDevice
+            .DevDetFuncArr(DeviceDetect.DeviceDetectMode.INITSCANDEVICE) = AddressOf InitScanDevice
+            .DevDetFuncArr(DeviceDetect.DeviceDetectMode.SCANDEVICE) = AddressOf ScanDevice
+            .DevDetFuncArr(DeviceDetect.DeviceDetectMode.DEVICEFOUND) = AddressOf DeviceFound
+            .DevDetFuncArr(DeviceDetect.DeviceDetectMode.DEVICERUNNING) = AddressOf DeviceRunning
+        End With
 
         ' 200 ms is the 0.2 s base unit used by SCAN_DEVICE_INTERVAL_TIME.
         Timer1.Interval = 200
@@ -332,6 +394,7 @@ Partial Public Class TSeriesPCHost
         Dim i As Integer
 
         ' Items run from the maximum down to 3, so index 0 is the full point count.
+        MaxPointList.Items.Clear()
         For i = C_Number_of_Data_Points To 3 Step -1
             MaxPointList.Items.Add(i)
         Next
@@ -417,6 +480,8 @@ Partial Public Class TSeriesPCHost
                     ' them, and InitPointList reads the point count that Init_BandStructure sets.
                     Init_Model_Setting(DeviceDetectObj.DeviceName)
                     Init_BandStructure()
+                    StepUnit = Band(b_index).Frequency_STEP_Lower_Limit
+                    HalfStepUnit = StepUnit / 2.0#
                     InitPointList()
                     UpdateFrequencyBoxes()
                 End If

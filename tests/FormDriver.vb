@@ -1,0 +1,98 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Reflection
+
+' Windows Forms on Mono crashes under parallel test classes.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Drives the real form as the program's start creates it, and the analyser stand-in.
+''' </summary>
+Friend Module FormDriver
+    Private Const AnyMember As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
+
+    ''' <summary>Creates the main form through My.MyApplication.OnCreateMainForm, shows it and runs Load.</summary>
+    Function StartForm() As TSeriesPCHost
+        Dim appType As Type = GetType(TSeriesPCHost).Assembly.GetType("T_Series_PC_Host.My.MyApplication")
+        Dim app As Object = Activator.CreateInstance(appType, True)
+        appType.GetMethod("OnCreateMainForm", AnyMember).Invoke(app, Nothing)
+        Dim form As TSeriesPCHost = appType.GetProperty("MainForm", AnyMember).GetValue(app)
+        form.Show()
+        Application.DoEvents()
+        Return form
+    End Function
+
+    ''' <summary>Pumps the message loop until the condition holds; False after the time-out.</summary>
+    Function WaitFor(condition As Func(Of Boolean), Optional seconds As Double = 20) As Boolean
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            If condition() Then Return True
+            Threading.Thread.Sleep(10)
+        Loop While clock.Elapsed.TotalSeconds < seconds
+        Return False
+    End Function
+
+    Function GetMember(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, AnyMember).GetValue(target)
+    End Function
+
+    ''' <summary>Raises a control's event the way Windows Forms does, through its protected On... method.</summary>
+    Sub Raise(target As Control, method As String, args As EventArgs)
+        target.GetType().GetMethod(method, AnyMember, Nothing, {args.GetType()}, Nothing).Invoke(target, {args})
+    End Sub
+
+    Sub TypeAndEnter(box As Control, text As String)
+        box.Text = text
+        Raise(box, "OnKeyPress", New KeyPressEventArgs(ChrW(13)))
+    End Sub
+
+    ''' <summary>The answers shown in every dialog that opens until done is true are given by answer.</summary>
+    Function AnswerDialogs(done As Func(Of Boolean), answer As Func(Of Form, Boolean)) As List(Of String)
+        Dim texts As New List(Of String)
+        WaitFor(Function()
+                    For Each dialog As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                        If Not TypeOf dialog Is TSeriesPCHost AndAlso dialog.Visible AndAlso answer(dialog) Then
+                            texts.Add(String.Join("|", AllControls(dialog).Select(Function(c) c.Text)))
+                        End If
+                    Next
+                    Return done()
+                End Function)
+        Return texts
+    End Function
+
+    Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    ReadOnly Property RepoRoot As String
+        Get
+            Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        End Get
+    End Property
+End Module
+
+''' <summary>The analyser stand-in (stubs/Analyser) as its own process: plugged in on start, unplugged on Dispose.</summary>
+Friend Class Analyser
+    Implements IDisposable
+    Private ReadOnly proc As Process
+
+    Sub New(ParamArray args() As String)
+        Dim exe As String = Path.Combine(RepoRoot, "stubs", "Analyser", "bin", "Debug", "net48", "Analyser.exe")
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        proc = Process.Start(info)
+        Dim line As String = proc.StandardOutput.ReadLine()
+        If line Is Nothing OrElse Not line.Contains("plugged in") Then Throw New InvalidOperationException("stand-in did not start: " & line)
+    End Sub
+
+    Sub Unplug()
+        If proc.HasExited Then Return
+        Process.Start("kill", "-TERM " & proc.Id).WaitForExit()
+        proc.WaitForExit(10000)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Unplug()
+    End Sub
+End Class
