@@ -96,3 +96,32 @@ Friend Class Analyser
         Unplug()
     End Sub
 End Class
+
+''' <summary>The stand-in's antenna with its default settings: a series RLC of 40 ohm and Q 10, resonant at 145 MHz.</summary>
+Friend Module Antenna
+    Function Gamma(fKHz As Double) As Numerics.Complex
+        Dim z As New Numerics.Complex(40, 40 * 10 * (fKHz / 145000 - 145000 / fKHz))
+        Return (z - 50) / (z + 50)
+    End Function
+
+    Function Sweep(form As TSeriesPCHost) As TSeriesPCHost.Data2ThreadStruct
+        Return GetMember(form, "GlobalThData")
+    End Function
+
+    ''' <summary>Starts sweeping once the device is seen, and waits for a sweep with points.</summary>
+    Sub StartSweeping(form As TSeriesPCHost)
+        Assert.True(WaitFor(Function() form.CheckBox1.Enabled), form.Label4.Text)
+        form.CheckBox1.Checked = True
+        Assert.True(WaitFor(Function() form.Chart1.Series(0).Points.Count > 0 AndAlso form.Label4.Text.Contains(" connected to ")), form.Label4.Text)
+    End Sub
+
+    ''' <summary>Waits for a whole sweep made after this call: a sweep the stopped thread had already
+    ''' handed to the chart may still be drawn once, so the second one drawn is taken.</summary>
+    Function NextSweep(form As TSeriesPCHost) As TSeriesPCHost.Data2ThreadStruct
+        For i As Integer = 1 To 2
+            form.Chart1.Series(0).Points.Clear()
+            Assert.True(WaitFor(Function() form.Chart1.Series(0).Points.Count > 0))
+        Next
+        Return Sweep(form)
+    End Function
+End Module

@@ -148,12 +148,8 @@ Module Analyser
         Catch ex As Exception
             Console.Error.WriteLine("Analyser: " & ex.Message)
         End Try
-        Using key = Registry.LocalMachine.OpenSubKey(RegPath, True)
-            If key IsNot Nothing Then
-                key.DeleteValue("PortName", False)
-                key.Flush()
-            End If
-        End Using
+        ' The whole key goes: Mono never rereads a key that a process has once found empty.
+        Registry.LocalMachine.DeleteSubKeyTree(RegPath, False)
         close_(master)
         close_(slave)
     End Sub
