@@ -34,7 +34,11 @@ Friend Module FormDriver
     End Function
 
     Function GetMember(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, AnyMember).GetValue(target)
+        Dim type As Type = target.GetType()
+        Do While type.GetField(name, AnyMember) Is Nothing
+            type = type.BaseType
+        Loop
+        Return type.GetField(name, AnyMember).GetValue(target)
     End Function
 
     ''' <summary>Raises a control's event the way Windows Forms does, through its protected On... method.</summary>
@@ -47,18 +51,45 @@ Friend Module FormDriver
         Raise(box, "OnKeyPress", New KeyPressEventArgs(ChrW(13)))
     End Sub
 
-    ''' <summary>The answers shown in every dialog that opens until done is true are given by answer.</summary>
-    Function AnswerDialogs(done As Func(Of Boolean), answer As Func(Of Form, Boolean)) As List(Of String)
-        Dim texts As New List(Of String)
-        WaitFor(Function()
-                    For Each dialog As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
-                        If Not TypeOf dialog Is TSeriesPCHost AndAlso dialog.Visible AndAlso answer(dialog) Then
-                            texts.Add(String.Join("|", AllControls(dialog).Select(Function(c) c.Text)))
-                        End If
-                    Next
-                    Return done()
-                End Function)
-        Return texts
+    ''' <summary>Runs action, which shows dialogs modally, and offers each visible dialog to answer from
+    ''' the dialog's own message loop; returns how many answer took.</summary>
+    Function WithDialogs(action As Action, answer As Func(Of Form, Boolean)) As Integer
+        Dim answered As Integer = 0
+        Using timer As New Timer With {.Interval = 100}
+            AddHandler timer.Tick, Sub()
+                                       For Each dialog As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                                           If Not TypeOf dialog Is TSeriesPCHost AndAlso dialog.Visible AndAlso answer(dialog) Then answered += 1
+                                       Next
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return answered
+    End Function
+
+    Function ClickButton(dialog As Form, text As String) As Boolean
+        Dim button As Button = AllControls(dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = text)
+        If button IsNot Nothing Then button.PerformClick()
+        Return button IsNot Nothing
+    End Function
+
+    ''' <summary>Answers Mono's message boxes with OK, keeping their texts in messages.</summary>
+    Function MessageBoxes(messages As List(Of String)) As Func(Of Form, Boolean)
+        Return Function(dialog)
+                   If dialog.GetType().Name <> "MessageBoxForm" Then Return False
+                   messages.Add(GetMember(dialog, "msgbox_text"))
+                   Return ClickButton(dialog, "OK")
+               End Function
+    End Function
+
+    ''' <summary>Answers a file dialog (Mono's is a managed form) with a file name, and message boxes with OK.</summary>
+    Function FileDialogAndMessages(fileDialog As FileDialog, fileName As String, messages As List(Of String)) As Func(Of Form, Boolean)
+        Return Function(dialog)
+                   If dialog IsNot GetMember(fileDialog, "form") Then Return MessageBoxes(messages)(dialog)
+                   CType(GetMember(fileDialog, "fileNameComboBox"), ComboBox).Text = fileName
+                   CType(GetMember(fileDialog, "openSaveButton"), Button).PerformClick()
+                   Return True
+               End Function
     End Function
 
     Function AllControls(parent As Control) As IEnumerable(Of Control)

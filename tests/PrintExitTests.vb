@@ -8,23 +8,9 @@ Public Class PrintExitTests
     <Fact>
     Sub Print_OkInDialogPrintsTheWindowToPdf()
         Dim started As DateTime = DateTime.UtcNow.AddSeconds(-1)
-        Dim answered As Boolean = False
-        Using form As TSeriesPCHost = StartForm(), timer As New Timer With {.Interval = 200}
-            ' ShowDialog blocks this thread, so the dialog is answered from its message loop.
-            AddHandler timer.Tick, Sub()
-                                       For Each dialog As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
-                                           Dim ok As Button = AllControls(dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "OK")
-                                           If dialog IsNot form AndAlso dialog.Visible AndAlso ok IsNot Nothing Then
-                                               timer.Stop()
-                                               answered = True
-                                               ok.PerformClick()
-                                           End If
-                                       Next
-                                   End Sub
-            timer.Start()
-            form.Button4.PerformClick()
+        Using form As TSeriesPCHost = StartForm()
+            Assert.Equal(1, WithDialogs(AddressOf form.Button4.PerformClick, Function(dialog) ClickButton(dialog, "OK")))
         End Using
-        Assert.True(answered, "no print dialog with OK was shown")
 
         ' A new PDF that poppler can render, page 1 not blank.
         Dim png As String = Path.Combine(Path.GetTempPath(), "PrintExitTests-page")
