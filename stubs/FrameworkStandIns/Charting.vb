@@ -217,21 +217,11 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         End Function
     End Class
 
-    Public Class ChartAreaCollection
-        Private ReadOnly _chart As Chart
-        Private ReadOnly _items As New List(Of ChartArea)
+    ' What the four collections share: a list read by index and counted.
+    Public MustInherit Class ChartElementCollection(Of T)
+        Protected ReadOnly _items As New List(Of T)
 
-        Friend Sub New(chart As Chart)
-            _chart = chart
-        End Sub
-
-        Public Sub Add(area As ChartArea)
-            area.Owner = _chart
-            _items.Add(area)
-            _chart.Invalidate()
-        End Sub
-
-        Default Public ReadOnly Property Item(index As Integer) As ChartArea
+        Default Public ReadOnly Property Item(index As Integer) As T
             Get
                 Return _items(index)
             End Get
@@ -244,12 +234,23 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         End Property
     End Class
 
+    Public Class ChartAreaCollection
+        Inherits ChartElementCollection(Of ChartArea)
+        Private ReadOnly _chart As Chart
+
+        Friend Sub New(chart As Chart)
+            _chart = chart
+        End Sub
+
+        Public Sub Add(area As ChartArea)
+            area.Owner = _chart
+            _items.Add(area)
+            _chart.Invalidate()
+        End Sub
+    End Class
+
     Public Class ChartArea
         Friend Owner As Chart
-
-        Public Sub New()
-            Me.New("")
-        End Sub
 
         Public Sub New(name As String)
             Me.Name = name
@@ -430,7 +431,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
     End Class
 
     Public Class CustomLabelsCollection
-        Private ReadOnly _items As New List(Of CustomLabel)
+        Inherits ChartElementCollection(Of CustomLabel)
 
         Public Sub Add(label As CustomLabel)
             _items.Add(label)
@@ -439,18 +440,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
         Public Sub Clear()
             _items.Clear()
         End Sub
-
-        Default Public ReadOnly Property Item(index As Integer) As CustomLabel
-            Get
-                Return _items(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
     End Class
 
     ' Position is in axis value units; NaN (the start) means not shown.
@@ -466,13 +455,10 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
         Public Property Interval As Double = 1
 
-        Public Property Position As Double
+        Friend ReadOnly Property Position As Double
             Get
                 Return _position
             End Get
-            Set(value As Double)
-                SetCursorPosition(value)
-            End Set
         End Property
 
         ' Repaints only on a change, so calls from PostPaint settle after one extra paint.
@@ -492,8 +478,8 @@ Namespace System.Windows.Forms.DataVisualization.Charting
     End Class
 
     Public Class SeriesCollection
+        Inherits ChartElementCollection(Of Series)
         Private ReadOnly _chart As Chart
-        Private ReadOnly _items As New List(Of Series)
 
         Friend Sub New(chart As Chart)
             _chart = chart
@@ -511,13 +497,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             _chart.Invalidate()
         End Sub
 
-        Default Public ReadOnly Property Item(index As Integer) As Series
-            Get
-                Return _items(index)
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(name As String) As Series
+        Default Public Overloads ReadOnly Property Item(name As String) As Series
             Get
                 For Each s In _items
                     If s.Name = name Then Return s
@@ -525,20 +505,10 @@ Namespace System.Windows.Forms.DataVisualization.Charting
                 Throw New ArgumentException("No series named '" & name & "'.", NameOf(name))
             End Get
         End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
     End Class
 
     Public Class Series
         Friend Owner As Chart
-
-        Public Sub New()
-            Me.New("")
-        End Sub
 
         Public Sub New(name As String)
             Me.Name = name
@@ -553,8 +523,8 @@ Namespace System.Windows.Forms.DataVisualization.Charting
 
     ' Adding or clearing points repaints the chart, as with the real control.
     Public Class DataPointCollection
+        Inherits ChartElementCollection(Of DataPoint)
         Private ReadOnly _series As Series
-        Private ReadOnly _items As New List(Of DataPoint)
 
         Friend Sub New(series As Series)
             _series = series
@@ -574,18 +544,6 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             Changed()
             Return _items.Count - 1
         End Function
-
-        Default Public ReadOnly Property Item(index As Integer) As DataPoint
-            Get
-                Return _items(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
 
         Private Sub Changed()
             If _series.Owner IsNot Nothing Then _series.Owner.Invalidate()
