@@ -719,12 +719,12 @@ Partial Public Class TSeriesPCHost
         Dim FoundStopVal_F As Boolean
         FreqTableClear()
         Dim NumDataPt As Integer
-        ' NumDataPt is the number of StepUnit steps between start and stop. If it exceeds the
-        ' point count, the step is widened. Example: 200 steps of 5 kHz and 101 points gives
-        ' StepVal = ceil(200/100) = 2, a 10 kHz step.
+        ' NumDataPt is the number of StepUnit steps between start and stop. N points cover N - 1
+        ' steps, so from N steps on the step is widened. Example: 200 steps of 5 kHz and 101
+        ' points gives StepVal = ceil(200/100) = 2, a 10 kHz step.
         NumDataPt = CInt((stopval - startVal) \ StepUnit)
 
-        If NumDataPt <= Number_of_Data_Points Then
+        If NumDataPt < Number_of_Data_Points Then
             StepVal = 1
         Else
             StepVal = Math.Ceiling(NumDataPt / (Number_of_Data_Points - 1))

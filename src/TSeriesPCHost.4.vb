@@ -234,6 +234,7 @@ Partial Public Class TSeriesPCHost
                     Dim myPen As Pen = New System.Drawing.Pen(Drawing.Color.FromArgb(255, 0, 0, 255), 2)
                     myPen.Alignment = Drawing2D.PenAlignment.Center
                     e.Graphics.DrawLines(myPen, SmithChartIndexList.ToArray)
+                    myPen.Dispose()
                 Else
                     polarMag = Chart2.Series("Caled").Points(0).YValues(0)
                     polarAng = Chart2.Series("Caled").Points(0).XValue
@@ -308,6 +309,7 @@ Partial Public Class TSeriesPCHost
 
                 End Select
             End If
+            CharFont.Dispose()
         Catch Ex As Exception
 
         End Try
@@ -356,6 +358,7 @@ Partial Public Class TSeriesPCHost
 
         Dim CharFont As New Font("Arial", 10, FontStyle.Bold)
         e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, CSng(CentX), CSng(CentY - Circle_R))
+        CharFont.Dispose()
 
 
     End Sub
@@ -371,6 +374,7 @@ Partial Public Class TSeriesPCHost
 
         Dim CharFont As New Font("Arial", 10, FontStyle.Bold)
         e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, CSng(ReVal), CSng(ImVal))
+        CharFont.Dispose()
     End Sub
 
 
@@ -443,6 +447,7 @@ Partial Public Class TSeriesPCHost
             ' where the value includes a phase.
             e.Graphics.DrawLine(ArrowPen, ArrowX + 10, ArrowY + 0, ArrowX + 0, ArrowY + 10)
             e.Graphics.DrawLine(ArrowPen, ArrowX + 0, ArrowY + 10, ArrowX + 10, ArrowY + 10)
+            ArrowPen.Dispose()
         End If
 
     End Sub
@@ -524,31 +529,32 @@ Partial Public Class TSeriesPCHost
 
                 If (myStream IsNot Nothing) Then
 
-                    Dim sWriter As IO.StreamWriter = New IO.StreamWriter(myStream)
-                    Dim Data2Str As String
-                    Dim Data3Str As String
-                    Dim i As Integer
+                    Using sWriter As IO.StreamWriter = New IO.StreamWriter(myStream)
+                        Dim Data2Str As String
+                        Dim Data3Str As String
+                        Dim i As Integer
 
 
-                    ' File layout: model header, Start/Stop/Step/Points lines, then one
-                    ' "index,freq,mag,phase" row per point with a 1-based index. Frequencies are
-                    ' written ×1000 and divided back by 1000 on load.
-                    sWriter.WriteLine(CSV_FILE_HEADER)
+                        ' File layout: model header, Start/Stop/Step/Points lines, then one
+                        ' "index,freq,mag,phase" row per point with a 1-based index. Frequencies are
+                        ' written ×1000 and divided back by 1000 on load.
+                        sWriter.WriteLine(CSV_FILE_HEADER)
 
-                    sWriter.WriteLine("Start," & CStr(GlobalThData.Frequency_START * 1000))
-                    sWriter.WriteLine("Stop," & CStr(GlobalThData.Frequency_STOP * 1000))
-                    sWriter.WriteLine("Step," & CStr(GlobalThData.Frequency_STEP * 1000))
-                    sWriter.WriteLine("Points," & CStr(GlobalThData.NoOfDataPt))
+                        sWriter.WriteLine("Start," & CStr(GlobalThData.Frequency_START * 1000))
+                        sWriter.WriteLine("Stop," & CStr(GlobalThData.Frequency_STOP * 1000))
+                        sWriter.WriteLine("Step," & CStr(GlobalThData.Frequency_STEP * 1000))
+                        sWriter.WriteLine("Points," & CStr(GlobalThData.NoOfDataPt))
 
-                    For i = 0 To GlobalThData.NoOfDataPt - 1
-                        Data2Str = DoubleToString(GlobalThData.FreqTable(i).Mag)
-                        Data3Str = DoubleToString(GlobalThData.FreqTable(i).Pha)
+                        For i = 0 To GlobalThData.NoOfDataPt - 1
+                            Data2Str = DoubleToString(GlobalThData.FreqTable(i).Mag)
+                            Data3Str = DoubleToString(GlobalThData.FreqTable(i).Pha)
 
-                        sWriter.WriteLine((i + 1) & "," & CStr(GlobalThData.FreqTable(i).Freq * 1000) & "," & Data2Str & "," & Data3Str)
-                    Next
+                            sWriter.WriteLine((i + 1) & "," & CStr(GlobalThData.FreqTable(i).Freq * 1000) & "," & Data2Str & "," & Data3Str)
+                        Next
 
-                    sWriter.Close()
-                    myStream.Close()
+                        sWriter.Close()
+                        myStream.Close()
+                    End Using
 
                     ' Remembered only after a complete write, so the next dialog opens in this
                     ' folder.
@@ -632,8 +638,8 @@ Partial Public Class TSeriesPCHost
                         End If
                     End If
 
-                    ' Later saves write this loaded model header.
-                    CSV_FILE_HEADER = Str
+                    ' Later saves write this loaded model header, once the data is accepted.
+                    Dim FileHeader As String = Str
 
                     Str = sReader.ReadLine()
                     tmpThData.Frequency_START = GetValueInString(Str, 1) / 1000
@@ -681,6 +687,7 @@ Partial Public Class TSeriesPCHost
                     ' Data replaces GlobalThData only when the row count matches the declared
                     ' count, so a rejected file leaves the current sweep untouched.
                     If i = tmpThData.NoOfDataPt Then
+                        CSV_FILE_HEADER = FileHeader
                         GlobalThData = tmpThData
                         FreqTableLength = GlobalThData.NoOfDataPt
 

@@ -247,11 +247,12 @@ Partial Public Class TSeriesPCHost
                         .ReadTimeout = 2000
                         .Open()
                     Catch ex As Exception
+                        MsgBox("Device No Response!", vbOKOnly, MSG_BOX_TITLE)
                     End Try
                 End If
 
-                ' Open failures above are swallowed. If the port is still closed, this load does
-                ' nothing, and the button is re-enabled below.
+                ' If the port could not be opened, this load does nothing more, and the button is
+                ' re-enabled below.
                 If SerialPort1.IsOpen() = True Then
                     Try
                         ' Stale bytes are dropped so the next ReadLine sees only the reply to this
@@ -454,14 +455,17 @@ Partial Public Class TSeriesPCHost
         Dim grD As Graphics = CreateGraphics()
         Dim sizeD As Size = Me.Size
 
-        ' Make a Bitmap the size of the form.
+        ' Make a Bitmap the size of the form. The previous capture is released first.
+        If memoryImage IsNot Nothing Then memoryImage.Dispose()
         memoryImage = New Bitmap(sizeD.Width, sizeD.Height, grD)
+        grD.Dispose()
 
         ' Draw the form onto the Bitmap.
         Dim gr_mem As Graphics = Graphics.FromImage(memoryImage)
         ' Screen pixels at the form's location are copied, so any window overlapping the form is
         ' captured too.
         gr_mem.CopyFromScreen(Me.Location.X, Me.Location.Y, 0, 0, sizeD)
+        gr_mem.Dispose()
     End Sub
 
     Private Sub printDocument1_PrintPage(sender As Object, e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage

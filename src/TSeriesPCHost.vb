@@ -276,7 +276,7 @@ Partial Public Class TSeriesPCHost
         C_Number_of_Data_Points = NumOfDataPointList(tmp_mod_num)
 
         ' Each model gets its own subfolder under the local application data folder. NoDevice sets
-        ' filePath back to the base folder.
+        ' filePath back to the base folder when the device is gone.
         filePath = defaultPath & "\" & ModelList(tmp_mod_num)
     End Sub
 
@@ -412,7 +412,9 @@ Partial Public Class TSeriesPCHost
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         ' Detect for exist COM port
         DeviceList.Clear()
-        serialport = Nothing
+        ' The port is found into a local and stored once, so the scan thread never reads it
+        ' cleared in between.
+        Dim PortFound As String = Nothing
         serialport_tmp = Nothing
         ' Only instance 0001 under this USB ID is read. The port must also appear in GetPortNames,
         ' so a registry entry left behind by an unplugged adapter is ignored.
@@ -422,11 +424,12 @@ Partial Public Class TSeriesPCHost
             Dim port As String
             For Each port In ports
                 If port = serialport_tmp.ToString Then      'Port Exist
-                    serialport = serialport_tmp             'Update Com port to display
+                    PortFound = serialport_tmp              'Update Com port to display
                     Exit For
                 End If
             Next
         End If
+        serialport = PortFound
 
         'Update Device state by Device active time and current time
         DeviceDetectObj.Update()
@@ -440,12 +443,12 @@ Partial Public Class TSeriesPCHost
             btnLoadDeviceFile.Enabled = False
             DisableCommonControl()
             CurrDevice = ""
+            filePath = defaultPath
         Else
             Label4.Text = "Device connected to " & serialport.ToString
             CheckBox1.Enabled = True
             btnLoadDeviceFile.Enabled = True
         End If
-        filePath = defaultPath
     End Sub
     Private Sub InitScanDevice()
         ' By the 0.2 s base unit, SCAN_DEVICE_INTERVAL_TIME of 10 is 2 s between probe attempts.

@@ -43,7 +43,7 @@ Public Class SweepTests
     End Sub
 
     <Fact>
-    Sub DeviceRemovedMidSweep_ResetsToNoDevice()
+    Sub DeviceRemovedMidSweep_ResetsToNoDeviceAndTheNextModelStartsAfresh()
         Using form As TSeriesPCHost = StartForm(), analyser As New Analyser("--model", "T100")
             StartSweeping(form)
             analyser.Unplug()
@@ -51,6 +51,12 @@ Public Class SweepTests
             Assert.False(form.CheckBox1.Checked)
             Assert.False(form.CheckBox1.Enabled)
             Assert.False(form.TextBox5.Enabled)
+            Using t200 As New Analyser("--model", "T200")
+                StartSweeping(form)
+                ' The point list holds the T200's 127 down to 3 once, not after the T100's.
+                Assert.Equal(125, form.MaxPointList.Items.Count)
+                Assert.Equal(127, form.MaxPointList.Items(0))
+            End Using
         End Using
     End Sub
 
