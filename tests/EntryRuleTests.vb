@@ -1,4 +1,4 @@
-''' <summary>The rules the frequency and point count entries rest on (jobs 7, 8 and 10), with the T100
+''' <summary>The rules the frequency and point count entries rest on, with the T100
 ''' limits the form starts with: VHF 136000 to 174000 kHz in 25 kHz steps, 101 points.</summary>
 Public Class EntryRuleTests
     <Theory>

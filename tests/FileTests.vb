@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Jobs 14 to 17: the Smith chart, CSV save and load, and files kept in a T200's memory.</summary>
+''' <summary>The Smith chart, CSV save and load, and files kept in a T200's memory.</summary>
 Public Class FileTests
     Private Shared Function TempCsv() As String
         Return Path.Combine(Path.GetTempPath(), "FileTests-" & Guid.NewGuid().ToString("N") & ".csv")

@@ -1,6 +1,6 @@
 Imports System.Numerics
 
-''' <summary>Jobs 2 to 13 against the analyser stand-in, which each test plugs in and unplugs itself.</summary>
+''' <summary>Device detection, sweeping and the chart against the analyser stand-in, which each test plugs in and unplugs itself.</summary>
 Public Class SweepTests
     <Fact>
     Sub DeviceDetection_ShowsPortAndEnablesStart()
