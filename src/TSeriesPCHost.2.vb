@@ -304,7 +304,7 @@ Partial Public Class TSeriesPCHost
         End If
     End Sub
 
-    Private Sub MaxPointList_KeyUp_1(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MaxPointList.KeyUp
+    Private Sub MaxPointList_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MaxPointList.KeyUp
         ' Up and Down are included so that stepping through the list applies each count at once.
         If e.KeyCode = Keys.Enter Or e.KeyCode = Keys.Down Or e.KeyCode = Keys.Up Then
             UpdateMaxPointList()
@@ -371,8 +371,8 @@ Partial Public Class TSeriesPCHost
         lblchart2loading.Text = "Loading....."
         ThState = EnumThState.Initial
 
-        trd = New Thread(AddressOf ThreadTask)
-        trd.IsBackground = True
+        SweepThread = New Thread(AddressOf ThreadTask)
+        SweepThread.IsBackground = True
         Data2Thread.Frequency_START = Band(b_index).Frequency_START
         Data2Thread.Frequency_STOP = Band(b_index).Frequency_STOP
         Data2Thread.Frequency_STEP = Band(b_index).Frequency_STEP
@@ -387,7 +387,7 @@ Partial Public Class TSeriesPCHost
         ' Cleared just before Start so a stop flag left from the previous run does not end the new
         ' loop at once.
         endThread = False
-        trd.Start(Data2Thread)
+        SweepThread.Start(Data2Thread)
 
     End Sub
 
@@ -602,8 +602,8 @@ Partial Public Class TSeriesPCHost
         Timer2.Enabled = False
         endThread = True
         Try
-            If trd.Join(3000) = False Then
-                trd.Abort()
+            If SweepThread.Join(3000) = False Then
+                SweepThread.Abort()
             End If
 
         Catch ex As Exception

@@ -176,8 +176,8 @@ Partial Public Class TSeriesPCHost
         Dim xr As Double = GlobalThData.FreqTable(x_val - 1).Mag, theta As Double = GlobalThData.FreqTable(x_val - 1).Pha, r, x As Double
         ' Magnitude and phase in degrees form the reflection coefficient Γ. Then Z =
         ' Zo(1+Γ)/(1−Γ). E.g. Γ = 0.2 at 0° gives z = 1.5, so R = 75 Ω and X = 0.
-        Dim s21 As Complex = Complex.FromPolarCoordinates(xr, theta * Math.PI / 180.0)
-        Dim z As Complex = (1 + s21) / (1 - s21)
+        Dim s11 As Complex = Complex.FromPolarCoordinates(xr, theta * Math.PI / 180.0)
+        Dim z As Complex = (1 + s11) / (1 - s11)
         r = (Zo * z).Real
         x = (Zo * z).Imaginary
         Label11.Text = "R = " & r.ToString("#0.00") & " Ω"
@@ -349,13 +349,13 @@ Partial Public Class TSeriesPCHost
                 Catch ex As Exception
                 End Try
             End If
-            Dim xMag, xPha As Double, s21 As Complex, z As Complex
+            Dim xMag, xPha As Double, s11 As Complex, z As Complex
             For idx = 0 To Ndp - 1
                 If ThData2.FreqTable(idx).Valid Then
                     xMag = ThData2.FreqTable(idx).Mag
                     xPha = ThData2.FreqTable(idx).Pha
-                    s21 = Complex.FromPolarCoordinates(xMag, xPha * Math.PI / 180.0)
-                    z = (1 + s21) / (1 - s21)
+                    s11 = Complex.FromPolarCoordinates(xMag, xPha * Math.PI / 180.0)
+                    z = (1 + s11) / (1 - s11)
                     Select Case Chart1DisplayOption
                         Case Chart1DisOpt.RETURN_LOSS
                             ' A non-positive magnitude stops plotting here, and the remaining
@@ -366,21 +366,21 @@ Partial Public Class TSeriesPCHost
                         Case Chart1DisOpt.PHASE_ANGLE
                             AddPoint2Series(xPha, idx)
                         Case Chart1DisOpt.REACTANCE
-                            Dim r As Double = (Zo * z).Imaginary
-                            AddPoint2Series(r, idx)
+                            Dim x As Double = (Zo * z).Imaginary
+                            AddPoint2Series(x, idx)
                         Case Chart1DisOpt.RESISTANCE
                             Dim r As Double = (Zo * z).Real
                             AddPoint2Series(r, idx)
                         Case Chart1DisOpt.IMPEDANCE
-                            Dim r As Double = Complex.Abs(Zo * z)
-                            AddPoint2Series(r, idx)
+                            Dim absZ As Double = Complex.Abs(Zo * z)
+                            AddPoint2Series(absZ, idx)
                         Case Chart1DisOpt.SWR
                             ' SWR = (1+|Γ|)/(1−|Γ|), e.g. |Γ| = 0.5 gives 3. Math.Abs turns the
                             ' negative result for |Γ| > 1 positive, e.g. |Γ| = 2 gives 3. At |Γ| =
                             ' 1 the value is infinite and AddPoint2Series marks the point empty.
-                            Dim r As Double = (1 + Complex.Abs(s21)) / (1 - Complex.Abs(s21))
-                            r = Math.Abs(r)
-                            AddPoint2Series(r, idx)
+                            Dim swr As Double = (1 + Complex.Abs(s11)) / (1 - Complex.Abs(s11))
+                            swr = Math.Abs(swr)
+                            AddPoint2Series(swr, idx)
                     End Select
                 Else
                     Chart1.Series("Series1").Points.AddY(0)

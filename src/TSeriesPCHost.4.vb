@@ -14,13 +14,13 @@ Partial Public Class TSeriesPCHost
             Dim CircleCenter As New Point
             Dim CircleDia As Integer
             Dim CircleR As Double
-            Dim CircleCenterX As Integer
-            Dim CircleCenterY As Integer
+            Dim CircleCornerX As Integer
+            Dim CircleCornerY As Integer
 
             Dim VerLineX1, VerLineY1, VerLineX2, VerLineY2 As Integer
             Dim HorLineX1, HorLineY1, HorLineX2, HorLineY2 As Integer
 
-            Dim SmithCircleX As Point
+            Dim SmithCircleCenter As Point
 
 
             Dim i As Double
@@ -28,14 +28,14 @@ Partial Public Class TSeriesPCHost
 
             Dim SmithChartPos() As Point
 
-            'caculate center of circle
+            'calculate center of circle
             CircleCenter.X = Chart2.Size.Width / 2
             CircleCenter.Y = Chart2.Size.Height / 2
 
             'smith chart circle
             CircleDia = Chart2.Size.Width / 100 * 80
-            CircleCenterX = (Chart2.Size.Width - CircleDia) / 2
-            CircleCenterY = (Chart2.Size.Height - CircleDia) / 2
+            CircleCornerX = (Chart2.Size.Width - CircleDia) / 2
+            CircleCornerY = (Chart2.Size.Height - CircleDia) / 2
 
             'x-axis
             HorLineX1 = CircleCenter.X - CircleDia / 2
@@ -60,9 +60,9 @@ Partial Public Class TSeriesPCHost
                     ' touches the rim at the right end of the horizontal axis. i = 1 draws the
                     ' outer boundary, and i = 0.5 spans from the center to the right rim.
                     For i = 1 To 0 Step -1 / 6
-                        SmithCircleX.X = CircleCenter.X + CircleDia / 2 * (1 - i)
-                        SmithCircleX.Y = CircleCenter.Y
-                        DrawCircleByCenter(e, SmithCircleX, CircleDia * i)
+                        SmithCircleCenter.X = CircleCenter.X + CircleDia / 2 * (1 - i)
+                        SmithCircleCenter.Y = CircleCenter.Y
+                        DrawCircleByCenter(e, SmithCircleCenter, CircleDia * i)
                     Next
 
                     Dim arcCenter As Point
@@ -158,7 +158,7 @@ Partial Public Class TSeriesPCHost
 
                     e.Graphics.DrawLine(Pens.Black, VerLineX1, VerLineY1, VerLineX2, VerLineY2)
 
-                    e.Graphics.DrawEllipse(Pens.Black, CircleCenterX, CircleCenterY, CircleDia, CircleDia)
+                    e.Graphics.DrawEllipse(Pens.Black, CircleCornerX, CircleCornerY, CircleDia, CircleDia)
                     DrawCircleByCenter(e, CircleCenter, CircleDia)
 
                     DrawCircleByCenter(e, CircleCenter, CircleDia * 0.8)
@@ -196,8 +196,8 @@ Partial Public Class TSeriesPCHost
             ' holds at least that many.
             If Chart2.Series("Caled").Points.Count >= FreqTableLength Then
 
-                Dim SmithChartIndexList As New List(Of System.Drawing.Point)
-                Dim SmithChartIndex As New Point
+                Dim SmithChartPointList As New List(Of System.Drawing.Point)
+                Dim SmithChartPoint As New Point
 
                 ' Keeps the cursor on the last existing point when the series is shorter than the
                 ' scroll range.
@@ -212,9 +212,9 @@ Partial Public Class TSeriesPCHost
                 polarMag = Chart2.Series("Caled").Points(HScrollBar3.Value).YValues(0)
                 polarAng = Chart2.Series("Caled").Points(HScrollBar3.Value).XValue
 
-                Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartIndex)
-                e.Graphics.DrawLine(Pens.Red, 0, SmithChartIndex.Y, Chart2.Size.Width, SmithChartIndex.Y)
-                e.Graphics.DrawLine(Pens.Red, SmithChartIndex.X, 0, SmithChartIndex.X, Chart2.Size.Height)
+                Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartPoint)
+                e.Graphics.DrawLine(Pens.Red, 0, SmithChartPoint.Y, Chart2.Size.Width, SmithChartPoint.Y)
+                e.Graphics.DrawLine(Pens.Red, SmithChartPoint.X, 0, SmithChartPoint.X, Chart2.Size.Height)
 
 
                 ' Draw marks
@@ -222,24 +222,24 @@ Partial Public Class TSeriesPCHost
                     For ii = 0 To FreqTableLength - 1
                         polarMag = Chart2.Series("Caled").Points(ii).YValues(0)
                         polarAng = Chart2.Series("Caled").Points(ii).XValue
-                        Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartIndex)
+                        Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartPoint)
 
                         ' Empty points are left out of the trace, so the line joins the
                         ' neighbouring valid points directly.
                         If Not Chart2.Series("Caled").Points(ii).IsEmpty Then
-                            SmithChartIndexList.Add(New Point(SmithChartIndex.X, SmithChartIndex.Y))
+                            SmithChartPointList.Add(New Point(SmithChartPoint.X, SmithChartPoint.Y))
                         End If
                     Next
 
                     Dim myPen As Pen = New System.Drawing.Pen(Drawing.Color.FromArgb(255, 0, 0, 255), 2)
                     myPen.Alignment = Drawing2D.PenAlignment.Center
-                    e.Graphics.DrawLines(myPen, SmithChartIndexList.ToArray)
+                    e.Graphics.DrawLines(myPen, SmithChartPointList.ToArray)
                     myPen.Dispose()
                 Else
                     polarMag = Chart2.Series("Caled").Points(0).YValues(0)
                     polarAng = Chart2.Series("Caled").Points(0).XValue
-                    Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartIndex)
-                    e.Graphics.FillEllipse(Brushes.Blue, SmithChartIndex.X, SmithChartIndex.Y, 3, 3)
+                    Cal_RotateXY(polarMag, polarAng, CircleR, CircleCenter, SmithChartPoint)
+                    e.Graphics.FillEllipse(Brushes.Blue, SmithChartPoint.X, SmithChartPoint.Y, 3, 3)
                 End If
 
 
@@ -270,10 +270,10 @@ Partial Public Class TSeriesPCHost
                 Dim CalMag As Double = Chart2.Series("Caled").Points(HScrollBar3.Value).YValues(0)
                 Dim CalAng As Double = Chart2.Series("Caled").Points(HScrollBar3.Value).XValue
 
-                Dim cz As Complex = Complex.FromPolarCoordinates(CalMag, CalAng * Math.PI / 180)
+                Dim s11 As Complex = Complex.FromPolarCoordinates(CalMag, CalAng * Math.PI / 180)
                 ' Converts the reflection coefficient to normalized impedance (1+Γ)/(1-Γ). For Γ =
                 ' 0.2∠0 this is 1.2/0.8 = 1.5, which is then scaled by Zo.
-                Dim y As Complex = (1 + cz) / (1 - cz)
+                Dim z As Complex = (1 + s11) / (1 - s11)
 
                 Dim JR As Double
                 Dim JX As Double
@@ -282,8 +282,8 @@ Partial Public Class TSeriesPCHost
 
                 Select Case Chart2DisplayOption
                     Case Chart2DisOpt.R_JX
-                        JR = (Zo * y).Real
-                        JX = (Zo * y).Imaginary
+                        JR = (Zo * z).Real
+                        JX = (Zo * z).Imaginary
                         ' The sign goes into the text so the reactance can be printed as a
                         ' magnitude.
                         If JX < 0 Then
@@ -416,22 +416,22 @@ Partial Public Class TSeriesPCHost
     ''' sits at (right rim, center - circleR), the result is 2 × 45 = 90.
     ''' </summary>
     Public Function CalArcAngle(ByVal circleR As Integer, ByVal circleCenter As Point, ByVal arcR As Integer, ByVal arcCenter As Point) As Integer
-        Dim aa As Double
-        Dim cc As Double
+        Dim dx As Double
+        Dim dy As Double
 
-        aa = Math.Abs(arcCenter.X - circleCenter.X)
-        cc = Math.Abs(arcCenter.Y - circleCenter.Y)
+        dx = Math.Abs(arcCenter.X - circleCenter.X)
+        dy = Math.Abs(arcCenter.Y - circleCenter.Y)
 
-        Dim tmpR As Double = Math.Sqrt((aa ^ 2) + (cc ^ 2))
+        Dim centerDistance As Double = Math.Sqrt((dx ^ 2) + (dy ^ 2))
 
-        Dim bb As Double
+        Dim arcAngle As Double
 
 
-        ' If the circles do not intersect, the Acos argument leaves [-1, 1] and bb becomes NaN.
-        bb = Math.Acos(((tmpR ^ 2) + (arcR ^ 2) - (circleR ^ 2)) / (2 * tmpR * arcR)) * 180 / Math.PI * 2
+        ' If the circles do not intersect, the Acos argument leaves [-1, 1] and arcAngle becomes NaN.
+        arcAngle = Math.Acos(((centerDistance ^ 2) + (arcR ^ 2) - (circleR ^ 2)) / (2 * centerDistance * arcR)) * 180 / Math.PI * 2
 
         ' Int truncates, so the arc can stop up to one degree short of the rim.
-        CalArcAngle = Int(bb)
+        CalArcAngle = Int(arcAngle)
 
     End Function
 

@@ -216,7 +216,7 @@ Partial Public Class TSeriesPCHost
 #End Region
 
 #Region "Load device file"
-    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles btnLoadDeviceFile.Click
+    Private Sub btnLoadDeviceFile_Click(sender As Object, e As EventArgs) Handles btnLoadDeviceFile.Click
         Dim Data2Th As Data2ThreadStruct = Nothing
         Dim CmdStr As String
         Dim FileNumStr As String
@@ -478,13 +478,13 @@ Partial Public Class TSeriesPCHost
         Dim actual_bounds As New RectangleF(e.PageBounds.X, e.PageBounds.Y, e.PageBounds.Width - Zo, e.PageBounds.Height - Zo)
         ' Figure out how to fit the picture it into the margins.
 
-        Dim lblTop As Single
+        Dim imageLeft As Single
 
-        ' The bitmap bounds start at 0, so lblTop is 0 in landscape and 30 in portrait.
+        ' The bitmap bounds start at 0, so imageLeft is 0 in landscape and 30 in portrait.
         If e.PageBounds.Width > e.PageBounds.Height Then
-            lblTop = memoryImage.GetBounds(GraphicsUnit.Display).X
+            imageLeft = memoryImage.GetBounds(GraphicsUnit.Display).X
         Else
-            lblTop = memoryImage.GetBounds(GraphicsUnit.Display).X + 30
+            imageLeft = memoryImage.GetBounds(GraphicsUnit.Display).X + 30
         End If
 
         ' Display the result.
@@ -492,7 +492,7 @@ Partial Public Class TSeriesPCHost
         ' Fit picture to the page
         FitPictureToMargins(e.Graphics, memoryImage.GetBounds(GraphicsUnit.Display), actual_bounds)
 
-        e.Graphics.DrawImage(memoryImage, lblTop, memoryImage.GetBounds(GraphicsUnit.Display).Y, memoryImage.GetBounds(GraphicsUnit.Display).Width, memoryImage.GetBounds(GraphicsUnit.Display).Height)
+        e.Graphics.DrawImage(memoryImage, imageLeft, memoryImage.GetBounds(GraphicsUnit.Display).Y, memoryImage.GetBounds(GraphicsUnit.Display).Width, memoryImage.GetBounds(GraphicsUnit.Display).Height)
 
     End Sub
 
@@ -516,7 +516,7 @@ Partial Public Class TSeriesPCHost
         Capture_And_Print()
     End Sub
 
-    Private Sub Button4_Click_1(sender As Object, e As EventArgs) Handles Button4.Click
+    Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
         Capture_And_Print()
     End Sub
 

@@ -101,8 +101,8 @@ Partial Public Class TSeriesPCHost
     Private serialport As String
     Private serialport_tmp As String
     Private DeviceList As New List(Of String)
-    Private trd As Thread
-    Private trd2 As Thread
+    Private SweepThread As Thread
+    Private ScanThread As Thread
     Private endThread As Boolean
     Private Data2Thread As Data2ThreadStruct
     Private incoming As String
@@ -120,7 +120,7 @@ Partial Public Class TSeriesPCHost
 #Region "TSeriesPCHost Initialize"
 
 
-    '//	Form1_Load
+    '//	TSeriesPCHost_Load
     '// ===================================================================================
     Private Sub TSeriesPCHost_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Height = 794
@@ -268,7 +268,7 @@ Partial Public Class TSeriesPCHost
         End If
 
         ' tmp_mod_num indexes every per-model list. DeviceName only reaches here after it matched
-        ' a ModelList entry in ScanDevice_trd2.
+        ' a ModelList entry in ScanDeviceTask.
         CSV_FILE_HEADER = CSV_FILE_HEADER_List(tmp_mod_num)
         ' SoftwareVer is set in Load, so the version is already known when the title string is
         ' built here.
@@ -460,10 +460,10 @@ Partial Public Class TSeriesPCHost
         Else
             DeviceDetectObj.SetState(DeviceDetect.DeviceDetectMode.SCANDEVICE)
             ' DeviceName is cleared before the thread starts, and ScanDevice reads it only after
-            ' trd2 has finished. This keeps a stale result from being taken as the new one.
-            trd2 = New Thread(AddressOf ScanDevice_trd2)
+            ' ScanThread has finished. This keeps a stale result from being taken as the new one.
+            ScanThread = New Thread(AddressOf ScanDeviceTask)
             DeviceDetectObj.DeviceName = ""
-            trd2.Start()
+            ScanThread.Start()
         End If
     End Sub
 
@@ -472,7 +472,7 @@ Partial Public Class TSeriesPCHost
 
         If serialport = "" Then
             DeviceDetectObj.ResetState()
-        ElseIf Not trd2.IsAlive Then
+        ElseIf Not ScanThread.IsAlive Then
             If DeviceDetectObj.DeviceName <> "" Then
                 DeviceDetectObj.SetState(DeviceDetect.DeviceDetectMode.DEVICEFOUND)
                 'If different device, re init the all range and sweep setting
@@ -529,7 +529,7 @@ Partial Public Class TSeriesPCHost
     End Sub
 
 
-    Private Sub ScanDevice_trd2()
+    Private Sub ScanDeviceTask()
         ' ScanSPort is a second reference to SerialPort1, so opening, closing and disposing here
         ' all act on that shared port object.
         Dim ScanSPort As System.IO.Ports.SerialPort = SerialPort1
@@ -605,11 +605,11 @@ Partial Public Class TSeriesPCHost
         Timer2.Enabled = False
 
         endThread = True
-        If Not IsNothing(trd) Then
+        If Not IsNothing(SweepThread) Then
             Try
                 ' The sweep thread gets 1 s to notice endThread before it is aborted.
-                If Not (trd.Join(1000)) Then
-                    trd.Abort()
+                If Not (SweepThread.Join(1000)) Then
+                    SweepThread.Abort()
                 End If
             Catch ex As Exception
             End Try

@@ -35,7 +35,7 @@ Public Class SweepTests
         Using form As TSeriesPCHost = StartForm(), analyser As New Analyser("--model", "T100")
             StartSweeping(form)
             form.CheckBox1.Checked = False
-            Assert.False(CType(GetMember(form, "trd"), Threading.Thread).IsAlive)
+            Assert.False(CType(GetMember(form, "SweepThread"), Threading.Thread).IsAlive)
             Assert.Equal("Start", form.CheckBox1.Text)
             form.Chart1.Series(0).Points.Clear()
             Assert.False(WaitFor(Function() form.Chart1.Series(0).Points.Count > 0, 2))
