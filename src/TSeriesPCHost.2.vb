@@ -409,22 +409,19 @@ Partial Public Class TSeriesPCHost
     ''' InitialSweep; any error goes back to Initial.
     ''' </summary>
     Private Sub ThreadTask(ByVal ThData As Data2ThreadStruct)
-        Dim i, ErrCount, NumDataPts, msgLocation As Integer
+        Dim i, ErrCount, NumDataPts As Integer
         Dim DataStr() As String
 
         Dim next_Cycle_F As Boolean
 
         Dim CycleRepeat As Integer
         Dim tempStr As String
-        Dim SweepStatus As Integer
         Try
 
             next_Cycle_F = True
             CycleRepeat = ThData.ThState
             NumDataPts = ThData.NoOfDataPt
             ErrCount = 0
-            SweepStatus = 0
-            msgLocation = 0
 
             Do
                 incoming = ""
@@ -486,7 +483,6 @@ Partial Public Class TSeriesPCHost
                                     ' Exit Select leaves this cycle early. The endThread check
                                     ' after the Select then ends the loop.
                                     If endThread Then Exit Select
-                                    msgLocation = 1
                                     incoming = .ReadLine
                                     incoming = incoming.Trim()
                                     If incoming <> ThData.Frequency_START.ToString Then
@@ -494,7 +490,6 @@ Partial Public Class TSeriesPCHost
                                     Else
                                         .Write(ThData.Frequency_STOP.ToString("000000"))
                                         If endThread Then Exit Select
-                                        msgLocation = 2
                                         incoming = .ReadLine
                                         incoming = incoming.Trim()
                                         If incoming <> ThData.Frequency_STOP.ToString Then
@@ -502,7 +497,6 @@ Partial Public Class TSeriesPCHost
                                         Else
                                             .Write(ThData.Frequency_STEP.ToString("000000"))
                                             If endThread Then Exit Select
-                                            msgLocation = 3
                                             incoming = .ReadLine
                                             incoming = incoming.Trim()
                                             ' A zero step is not checked against its echo; any
@@ -518,7 +512,6 @@ Partial Public Class TSeriesPCHost
                                                     ' from the device.
                                                     If ThData.FreqTable(i).Valid = False Then Continue For
                                                     .Write("n")
-                                                    msgLocation = 4
 
                                                     ' Each "n" returns one "magnitude,phase" line for
                                                     ' the next point.

@@ -123,7 +123,7 @@ Partial Public Class TSeriesPCHost
     End Sub
     Private Sub Update_Chart1_Info(ByVal eX As Integer, ByVal eY As Integer, ByVal x_val As Integer)
         If Chart1.Series(0).Points.Count > 0 Then
-            Dim y_val As Double, xyloc As New Point(eX, eY), yloc As New Point(eX, eY)
+            Dim y_val As Double, yloc As New Point(eX, eY)
             ' Chart points sit at x positions 1 to Count, so x_val is clamped to that range and is
             ' one above the point index.
             If x_val < 1 Then x_val = 1 Else If x_val > Chart1.Series("Series1").Points.Count Then x_val = Chart1.Series("Series1").Points.Count
@@ -158,9 +158,9 @@ Partial Public Class TSeriesPCHost
             Label15.Text = ""
             Select Case Chart1DisplayOption
                 Case Chart1DisOpt.SWR
-                    Label11.Text = "SWR = " & CType(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00")
+                    Label11.Text = "SWR = " & Chart1.Series("Series1").Points(x_val - 1).YValues(0).ToString("#0.00")
                 Case Chart1DisOpt.IMPEDANCE
-                    Label11.Text = "|Z| = " & CType(Chart1.Series("Series1").Points(x_val - 1).YValues(0), Double).ToString("#0.00") & " Ω"
+                    Label11.Text = "|Z| = " & Chart1.Series("Series1").Points(x_val - 1).YValues(0).ToString("#0.00") & " Ω"
                 Case Chart1DisOpt.RESISTANCE
                     Show_R_n_X(x_val)
                 Case Chart1DisOpt.REACTANCE
@@ -193,7 +193,7 @@ Partial Public Class TSeriesPCHost
         Else
             Label11.Text = "RL = "
         End If
-        Label15.Text = "PHASE = " & GlobalThData.FreqTable(x_val - 1).Pha.ToString("#0.00") & "°"c.ToString
+        Label15.Text = "PHASE = " & GlobalThData.FreqTable(x_val - 1).Pha.ToString("#0.00") & "°"
 
     End Sub
     Private Sub UpdateChart1(ByVal ThData2 As Data2ThreadStruct)

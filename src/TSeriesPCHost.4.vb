@@ -140,18 +140,18 @@ Partial Public Class TSeriesPCHost
                     Cal_RotateXY(1, 90 + CalAngle, CircleSize / 2, arcCenter, SmithChartPos(5))
 
                     ' Display labels
-                    e.Graphics.DrawString("j inf.", CharFont, Brushes.Black, CSng(SmithChartPos(0).X + 5), CSng(SmithChartPos(0).Y - 10))
-                    e.Graphics.DrawString("-j200", CharFont, Brushes.Black, CSng(SmithChartPos(1).X), CSng(SmithChartPos(1).Y))
-                    e.Graphics.DrawString("-j100", CharFont, Brushes.Black, CSng(SmithChartPos(2).X), CSng(SmithChartPos(2).Y))
-                    e.Graphics.DrawString("-j50", CharFont, Brushes.Black, CSng(SmithChartPos(3).X - 13), CSng(SmithChartPos(3).Y + 5))
-                    e.Graphics.DrawString("-j25", CharFont, Brushes.Black, CSng(SmithChartPos(4).X - 21), CSng(SmithChartPos(4).Y + 5))
-                    e.Graphics.DrawString("-j12.5", CharFont, Brushes.Black, CSng(SmithChartPos(5).X - 36), CSng(SmithChartPos(5).Y + 5))
-                    e.Graphics.DrawString("j0", CharFont, Brushes.Black, CSng(SmithChartPos(6).X - 18), CSng(SmithChartPos(6).Y - 10))
-                    e.Graphics.DrawString("j12.5", CharFont, Brushes.Black, CSng(SmithChartPos(7).X - 33), CSng(SmithChartPos(7).Y - 17))
-                    e.Graphics.DrawString("j25", CharFont, Brushes.Black, CSng(SmithChartPos(8).X - 14), CSng(SmithChartPos(8).Y - 20))
-                    e.Graphics.DrawString("j50", CharFont, Brushes.Black, CSng(SmithChartPos(9).X - 8), CSng(SmithChartPos(9).Y - 20))
-                    e.Graphics.DrawString("j100", CharFont, Brushes.Black, CSng(SmithChartPos(10).X + 7), CSng(SmithChartPos(10).Y - 16))
-                    e.Graphics.DrawString("j200", CharFont, Brushes.Black, CSng(SmithChartPos(11).X + 10), CSng(SmithChartPos(11).Y - 10))
+                    e.Graphics.DrawString("j inf.", CharFont, Brushes.Black, SmithChartPos(0).X + 5, SmithChartPos(0).Y - 10)
+                    e.Graphics.DrawString("-j200", CharFont, Brushes.Black, SmithChartPos(1).X, SmithChartPos(1).Y)
+                    e.Graphics.DrawString("-j100", CharFont, Brushes.Black, SmithChartPos(2).X, SmithChartPos(2).Y)
+                    e.Graphics.DrawString("-j50", CharFont, Brushes.Black, SmithChartPos(3).X - 13, SmithChartPos(3).Y + 5)
+                    e.Graphics.DrawString("-j25", CharFont, Brushes.Black, SmithChartPos(4).X - 21, SmithChartPos(4).Y + 5)
+                    e.Graphics.DrawString("-j12.5", CharFont, Brushes.Black, SmithChartPos(5).X - 36, SmithChartPos(5).Y + 5)
+                    e.Graphics.DrawString("j0", CharFont, Brushes.Black, SmithChartPos(6).X - 18, SmithChartPos(6).Y - 10)
+                    e.Graphics.DrawString("j12.5", CharFont, Brushes.Black, SmithChartPos(7).X - 33, SmithChartPos(7).Y - 17)
+                    e.Graphics.DrawString("j25", CharFont, Brushes.Black, SmithChartPos(8).X - 14, SmithChartPos(8).Y - 20)
+                    e.Graphics.DrawString("j50", CharFont, Brushes.Black, SmithChartPos(9).X - 8, SmithChartPos(9).Y - 20)
+                    e.Graphics.DrawString("j100", CharFont, Brushes.Black, SmithChartPos(10).X + 7, SmithChartPos(10).Y - 16)
+                    e.Graphics.DrawString("j200", CharFont, Brushes.Black, SmithChartPos(11).X + 10, SmithChartPos(11).Y - 10)
 
                 Case Chart2DisOpt.S11
 
@@ -357,7 +357,7 @@ Partial Public Class TSeriesPCHost
     Private Sub DrawYAxesText(ByRef e As PaintEventArgs, ByVal CentX As Integer, ByVal CentY As Integer, ByVal Circle_R As Integer, ByVal TextVal As String)
 
         Dim CharFont As New Font("Arial", 10, FontStyle.Bold)
-        e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, CSng(CentX), CSng(CentY - Circle_R))
+        e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, CentX, CentY - Circle_R)
         CharFont.Dispose()
 
 
@@ -373,7 +373,7 @@ Partial Public Class TSeriesPCHost
         ImVal = ImVal + CentY
 
         Dim CharFont As New Font("Arial", 10, FontStyle.Bold)
-        e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, CSng(ReVal), CSng(ImVal))
+        e.Graphics.DrawString(TextVal, CharFont, Brushes.Black, ReVal, ImVal)
         CharFont.Dispose()
     End Sub
 
@@ -460,7 +460,7 @@ Partial Public Class TSeriesPCHost
             Return CInt(Me.TabControl1.Invoke(New InvokerCheckTabControl1SelectedIndex _
                (AddressOf CheckTabControl1SelectedIndex)))
         Else
-            Return CInt(Me.TabControl1.SelectedIndex)
+            Return Me.TabControl1.SelectedIndex
         End If
     End Function
 

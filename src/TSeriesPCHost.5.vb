@@ -221,7 +221,6 @@ Partial Public Class TSeriesPCHost
         Dim CmdStr As String
         Dim FileNumStr As String
         Dim RecStr As Object
-        Dim fileIndex As Integer = 0
         Dim arr() As String
         Dim j As Integer
 
@@ -280,9 +279,6 @@ Partial Public Class TSeriesPCHost
                         FileNumStr = CInt(FileList.Text).ToString("00")
                         CmdStr = "F" + FileNumStr
                         .Write(CmdStr)  'Load file
-                        ' fileIndex records the last stage reached: 1 file reply, 2 header, 3 to 6
-                        ' start/stop/step/count, 7 data rows.
-                        fileIndex = 1
 
                         ' ReadTimeout is 2000 ms, so a silent device throws TimeoutException here.
                         ' The handler below catches it.
@@ -295,10 +291,8 @@ Partial Public Class TSeriesPCHost
                             ' inside them.
                             ReDim Data2Th.FreqTable(C_Number_of_Data_Points + 1)
 
-                            fileIndex = 2
                             RecStr = .ReadLine.Trim()
                             If RecStr = CSV_FILE_HEADER Then
-                                fileIndex = 3
                                 RecStr = .ReadLine.Trim()
                                 If RecStr = DATA_ERR_RESPONSE Then
                                     MsgBox(DATA_ERR_RESPONSE, vbOKOnly, MSG_BOX_TITLE)
@@ -306,17 +300,14 @@ Partial Public Class TSeriesPCHost
                                     ' Start Freq
                                     Data2Th.Frequency_START = CInt(GetValueInString(RecStr, 1) / 1000)
 
-                                    fileIndex = 4
                                     RecStr = .ReadLine.Trim()
                                     ' Stop Freq
                                     Data2Th.Frequency_STOP = CInt(GetValueInString(RecStr, 1) / 1000)
 
-                                    fileIndex = 5
                                     RecStr = .ReadLine.Trim()
                                     ' Step Freq
                                     Data2Th.Frequency_STEP = CInt(GetValueInString(RecStr, 1) / 1000)
 
-                                    fileIndex = 6
                                     RecStr = .ReadLine.Trim()
                                     ' Number of data point
                                     Data2Th.NoOfDataPt = GetValueInString(RecStr, 1)
@@ -329,7 +320,6 @@ Partial Public Class TSeriesPCHost
 
 
                                     For j = 0 To Data2Th.NoOfDataPt - 1
-                                        fileIndex = 7
                                         RecStr = .ReadLine.Trim()
                                         ' Runs of spaces collapse to one so Split yields one field
                                         ' per column. Field 0 is ignored; 1 is frequency, 2
@@ -471,11 +461,9 @@ Partial Public Class TSeriesPCHost
     Private Sub printDocument1_PrintPage(sender As Object, e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
 
 
-        Dim picture_bounds As New RectangleF(0, 0, memoryImage.Width, memoryImage.Height)
-        Dim margin_bounds As New RectangleF(e.MarginBounds.X, e.MarginBounds.Y, e.MarginBounds.Width, e.MarginBounds.Height)
-        ' The page bounds are reduced by Zo (50) in width and height. On a 1100 x 850 landscape
-        ' page this gives 1050 x 800.
-        Dim actual_bounds As New RectangleF(e.PageBounds.X, e.PageBounds.Y, e.PageBounds.Width - Zo, e.PageBounds.Height - Zo)
+        ' The page bounds are reduced by 50 in width and height. On a 1100 x 850 landscape page
+        ' this gives 1050 x 800.
+        Dim actual_bounds As New RectangleF(e.PageBounds.X, e.PageBounds.Y, e.PageBounds.Width - 50, e.PageBounds.Height - 50)
         ' Figure out how to fit the picture it into the margins.
 
         Dim imageLeft As Single

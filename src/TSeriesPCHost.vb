@@ -423,7 +423,7 @@ Partial Public Class TSeriesPCHost
             Dim ports() As String = IO.Ports.SerialPort.GetPortNames()
             Dim port As String
             For Each port In ports
-                If port = serialport_tmp.ToString Then      'Port Exist
+                If port = serialport_tmp Then      'Port Exist
                     PortFound = serialport_tmp              'Update Com port to display
                     Exit For
                 End If
@@ -445,7 +445,7 @@ Partial Public Class TSeriesPCHost
             CurrDevice = ""
             filePath = defaultPath
         Else
-            Label4.Text = "Device connected to " & serialport.ToString
+            Label4.Text = "Device connected to " & serialport
             CheckBox1.Enabled = True
             btnLoadDeviceFile.Enabled = True
         End If
@@ -512,7 +512,7 @@ Partial Public Class TSeriesPCHost
                 DeviceDetectObj.SetState(DeviceDetect.DeviceDetectMode.DEVICERUNNING)
                 ' The frequency boxes of the active input mode are applied again before the sweep
                 ' starts.
-                If Band(b_index).FreqInputType = [Freq_IPType].StartStop Then
+                If Band(b_index).FreqInputType = Freq_IPType.StartStop Then
                     TB5_6_ChkEnterKey()
                 Else
                     TB8_9_ChkEnterKey()
