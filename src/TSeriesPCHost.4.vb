@@ -682,7 +682,7 @@ Partial Public Class TSeriesPCHost
 
                     tmpThData.ChartMsg = ""
                     tmpThData.CommErrCount = 0
-                    tmpThData.ThState = 0
+                    tmpThData.ThState = EnumThState.Sleep
 
                     ' Data replaces GlobalThData only when the row count matches the declared
                     ' count, so a rejected file leaves the current sweep untouched.

@@ -92,14 +92,14 @@ Partial Public Class TSeriesPCHost
             ' Length is the highest index here, so the array has one more slot than there are
             ' modes. Every DeviceDetectMode value is a valid index.
             ReDim DevDetFuncArr([Enum].GetNames(GetType(DeviceDetectMode)).Length)
-            state = 0
+            state = DeviceDetectMode.NODEVICE
             DeviceName = ""
             DevicePort = ""
         End Sub
 
         Public Function Update() As DeviceDetectMode
             ' The handler for the current state must be assigned before Update is called. The
-            ' state starts at 0, NODEVICE.
+            ' state starts at NODEVICE.
             DevDetFuncArr(state).Invoke()
         End Function
 
@@ -108,7 +108,7 @@ Partial Public Class TSeriesPCHost
         End Function
 
         Public Sub ResetState()
-            state = 0
+            state = DeviceDetectMode.NODEVICE
             DeviceName = ""
             DevicePort = ""
             DelayCount = 0
@@ -175,7 +175,7 @@ Partial Public Class TSeriesPCHost
         Public Mag As Double
         Public Pha As Double
         ''' <summary>
-        ''' True only for rows filled from a device file.
+        ''' True for a point inside the band limits, and for every row read from a file.
         ''' </summary>
         Public Valid As Boolean
     End Structure
@@ -344,7 +344,7 @@ Partial Public Class TSeriesPCHost
 
                                     Data2Th.ChartMsg = ""
                                     Data2Th.CommErrCount = 0
-                                    Data2Th.ThState = 0
+                                    Data2Th.ThState = EnumThState.Sleep
 
                                     '----- Update Chart -----
                                     GlobalThData = Data2Th

@@ -196,30 +196,29 @@ Partial Public Class TSeriesPCHost
 
         b_index = band_index.band_VHF
 
-        ' Rows are indexed by the Chart1DisOpt value. Row 0 must stay SWR, because the scroll bar
-        ' code tests Chart1DispOptRange(0).Islog for the SWR log scale. Clone gives each row its
-        ' own array, so changes to ScaleList leave the source lists unchanged.
-        Chart1DispOptRange(0).ScaleList = SWR_ScaleValue_List.Clone
-        Chart1DispOptRange(1).ScaleList = Z_ScaleValue_List.Clone
-        Chart1DispOptRange(2).ScaleList = R_ScaleValue_List.Clone
-        Chart1DispOptRange(3).ScaleList = X_ScaleValue_List.Clone
-        Chart1DispOptRange(4).ScaleList = RL_ScaleValue_List.Clone
-        Chart1DispOptRange(5).ScaleList = Phase_ScaleValue_List.Clone
+        ' Rows are indexed by the Chart1DisOpt value. Clone gives each row its own array, so
+        ' changes to ScaleList leave the source lists unchanged.
+        Chart1DispOptRange(Chart1DisOpt.SWR).ScaleList = SWR_ScaleValue_List.Clone
+        Chart1DispOptRange(Chart1DisOpt.IMPEDANCE).ScaleList = Z_ScaleValue_List.Clone
+        Chart1DispOptRange(Chart1DisOpt.RESISTANCE).ScaleList = R_ScaleValue_List.Clone
+        Chart1DispOptRange(Chart1DisOpt.REACTANCE).ScaleList = X_ScaleValue_List.Clone
+        Chart1DispOptRange(Chart1DisOpt.RETURN_LOSS).ScaleList = RL_ScaleValue_List.Clone
+        Chart1DispOptRange(Chart1DisOpt.PHASE_ANGLE).ScaleList = Phase_ScaleValue_List.Clone
 
         ' Only SWR permits a log scale, and it starts in log mode.
-        Chart1DispOptRange(0).Islog = True
-        Chart1DispOptRange(1).Islog = False
-        Chart1DispOptRange(2).Islog = False
-        Chart1DispOptRange(3).Islog = False
-        Chart1DispOptRange(4).Islog = False
-        Chart1DispOptRange(5).Islog = False
+        Chart1DispOptRange(Chart1DisOpt.SWR).Islog = True
+        Chart1DispOptRange(Chart1DisOpt.IMPEDANCE).Islog = False
+        Chart1DispOptRange(Chart1DisOpt.RESISTANCE).Islog = False
+        Chart1DispOptRange(Chart1DisOpt.REACTANCE).Islog = False
+        Chart1DispOptRange(Chart1DisOpt.RETURN_LOSS).Islog = False
+        Chart1DispOptRange(Chart1DisOpt.PHASE_ANGLE).Islog = False
 
-        Chart1DispOptRange(0).logAllow = True
-        Chart1DispOptRange(1).logAllow = False
-        Chart1DispOptRange(2).logAllow = False
-        Chart1DispOptRange(3).logAllow = False
-        Chart1DispOptRange(4).logAllow = False
-        Chart1DispOptRange(5).logAllow = False
+        Chart1DispOptRange(Chart1DisOpt.SWR).logAllow = True
+        Chart1DispOptRange(Chart1DisOpt.IMPEDANCE).logAllow = False
+        Chart1DispOptRange(Chart1DisOpt.RESISTANCE).logAllow = False
+        Chart1DispOptRange(Chart1DisOpt.REACTANCE).logAllow = False
+        Chart1DispOptRange(Chart1DisOpt.RETURN_LOSS).logAllow = False
+        Chart1DispOptRange(Chart1DisOpt.PHASE_ANGLE).logAllow = False
 
         ' This reads ScaleList and Chart1DisplayOption, so it must follow their setup above.
         InitVscrollbar()
@@ -229,7 +228,7 @@ Partial Public Class TSeriesPCHost
 
     Private Sub Init_Model_Setting(ByVal DeviceName As String)
         Dim tmp_mod_num As ModelNum
-        If DeviceName = ModelList(0) = True Then          'T100
+        If DeviceName = ModelList(ModelNum.T100) = True Then          'T100
             tmp_mod_num = ModelNum.T100
             VHF_Frequency_Lower_Limit = T100_VHF_Frequency_Lower_Limit    'In unit KHz. Base unit is 100KHz
             VHF_Frequency_Upper_Limit = T100_VHF_Frequency_Upper_Limit
@@ -241,7 +240,7 @@ Partial Public Class TSeriesPCHost
             VHF_Frequency_Step_Lower_Limit = 25
             UHF_Frequency_Step_Upper_Limit = 1000
             UHF_Frequency_Step_Lower_Limit = 25
-        ElseIf DeviceName = ModelList(1) = True Then      'T101
+        ElseIf DeviceName = ModelList(ModelNum.T101) = True Then      'T101
             tmp_mod_num = ModelNum.T101
             VHF_Frequency_Lower_Limit = T101_VHF_Frequency_Lower_Limit    'In unit KHz. Base unit is 100KHz
             VHF_Frequency_Upper_Limit = T101_VHF_Frequency_Upper_Limit
@@ -253,7 +252,7 @@ Partial Public Class TSeriesPCHost
             VHF_Frequency_Step_Lower_Limit = 25
             UHF_Frequency_Step_Upper_Limit = 1000
             UHF_Frequency_Step_Lower_Limit = 25
-        ElseIf DeviceName = ModelList(2) = True Then      'T200
+        ElseIf DeviceName = ModelList(ModelNum.T200) = True Then      'T200
             tmp_mod_num = ModelNum.T200
             VHF_Frequency_Lower_Limit = 1000    'In unit KHz. Base unit is 100KHz
             VHF_Frequency_Upper_Limit = T200_VHF_Frequency_Upper_Limit
@@ -287,33 +286,33 @@ Partial Public Class TSeriesPCHost
         Number_of_Data_Points = C_Number_of_Data_Points
         ' ReDim gives an upper bound, not a length, so C_Number_of_Data_Points + 1 yields two more
         ' slots than points. For 101 points that is indices 0..102.
-        ReDim Band(0).FreqTable(C_Number_of_Data_Points + 1)
-        ReDim Band(1).FreqTable(C_Number_of_Data_Points + 1)
+        ReDim Band(band_index.band_VHF).FreqTable(C_Number_of_Data_Points + 1)
+        ReDim Band(band_index.band_UHF).FreqTable(C_Number_of_Data_Points + 1)
         ReDim Data2Thread.FreqTable(C_Number_of_Data_Points + 1)
         ReDim GlobalThData.FreqTable(C_Number_of_Data_Points + 1)
 
-        Band(0).Frequency_Lower_Limit = VHF_Frequency_Lower_Limit
-        Band(0).Frequency_Upper_Limit = VHF_Frequency_Upper_Limit
-        Band(0).Frequency_STEP_Lower_Limit = VHF_Frequency_Step_Lower_Limit
-        Band(0).Frequency_STEP_Upper_Limit = VHF_Frequency_Step_Upper_Limit
-        Band(0).Frequency_START = VHF_Frequency_Lower_Limit
-        Band(0).Frequency_STOP = VHF_Frequency_Upper_Limit
+        Band(band_index.band_VHF).Frequency_Lower_Limit = VHF_Frequency_Lower_Limit
+        Band(band_index.band_VHF).Frequency_Upper_Limit = VHF_Frequency_Upper_Limit
+        Band(band_index.band_VHF).Frequency_STEP_Lower_Limit = VHF_Frequency_Step_Lower_Limit
+        Band(band_index.band_VHF).Frequency_STEP_Upper_Limit = VHF_Frequency_Step_Upper_Limit
+        Band(band_index.band_VHF).Frequency_START = VHF_Frequency_Lower_Limit
+        Band(band_index.band_VHF).Frequency_STOP = VHF_Frequency_Upper_Limit
         ' Example: limits 400000..470000 kHz give center 435000 and span 70000. With 127 points
         ' the step is CInt(70000 / 127) = 551; with 101 points it is 693.
-        Band(0).Frequency_CENTER = (VHF_Frequency_Upper_Limit - VHF_Frequency_Lower_Limit) / 2 + VHF_Frequency_Lower_Limit
-        Band(0).Frequency_SPAN = (VHF_Frequency_Upper_Limit - VHF_Frequency_Lower_Limit)
+        Band(band_index.band_VHF).Frequency_CENTER = (VHF_Frequency_Upper_Limit - VHF_Frequency_Lower_Limit) / 2 + VHF_Frequency_Lower_Limit
+        Band(band_index.band_VHF).Frequency_SPAN = (VHF_Frequency_Upper_Limit - VHF_Frequency_Lower_Limit)
         ' CInt rounds to the nearest integer, so step × points can differ a little from the span.
-        Band(0).Frequency_STEP = CInt(Band(0).Frequency_SPAN / C_Number_of_Data_Points)
+        Band(band_index.band_VHF).Frequency_STEP = CInt(Band(band_index.band_VHF).Frequency_SPAN / C_Number_of_Data_Points)
 
-        Band(1).Frequency_Lower_Limit = UHF_Frequency_Lower_Limit
-        Band(1).Frequency_Upper_Limit = UHF_Frequency_Upper_Limit
-        Band(1).Frequency_STEP_Lower_Limit = UHF_Frequency_Step_Lower_Limit
-        Band(1).Frequency_STEP_Upper_Limit = UHF_Frequency_Step_Upper_Limit
-        Band(1).Frequency_START = UHF_Frequency_Lower_Limit
-        Band(1).Frequency_STOP = UHF_Frequency_Upper_Limit
-        Band(1).Frequency_CENTER = (UHF_Frequency_Upper_Limit - UHF_Frequency_Lower_Limit) / 2 + UHF_Frequency_Lower_Limit
-        Band(1).Frequency_SPAN = (UHF_Frequency_Upper_Limit - UHF_Frequency_Lower_Limit)
-        Band(1).Frequency_STEP = CInt(Band(1).Frequency_SPAN / C_Number_of_Data_Points)
+        Band(band_index.band_UHF).Frequency_Lower_Limit = UHF_Frequency_Lower_Limit
+        Band(band_index.band_UHF).Frequency_Upper_Limit = UHF_Frequency_Upper_Limit
+        Band(band_index.band_UHF).Frequency_STEP_Lower_Limit = UHF_Frequency_Step_Lower_Limit
+        Band(band_index.band_UHF).Frequency_STEP_Upper_Limit = UHF_Frequency_Step_Upper_Limit
+        Band(band_index.band_UHF).Frequency_START = UHF_Frequency_Lower_Limit
+        Band(band_index.band_UHF).Frequency_STOP = UHF_Frequency_Upper_Limit
+        Band(band_index.band_UHF).Frequency_CENTER = (UHF_Frequency_Upper_Limit - UHF_Frequency_Lower_Limit) / 2 + UHF_Frequency_Lower_Limit
+        Band(band_index.band_UHF).Frequency_SPAN = (UHF_Frequency_Upper_Limit - UHF_Frequency_Lower_Limit)
+        Band(band_index.band_UHF).Frequency_STEP = CInt(Band(band_index.band_UHF).Frequency_SPAN / C_Number_of_Data_Points)
 
 
         ' On the first call from Load, b_index has not yet been set to band_VHF, so this marks
@@ -384,9 +383,8 @@ Partial Public Class TSeriesPCHost
         For i = NumOfFile To 1 Step -1
             FileList.Items.Add(i)
         Next
-        ' This requires NumOfFile to be at least 32, or the index is out of range. The list is
-        ' filled in descending order, so this selects the value NumOfFile - 31.
-        FileList.SelectedIndex = 32 - 1
+        ' The list is filled in descending order, so the last entry is file 1.
+        FileList.SelectedIndex = NumOfFile - 1
 
     End Sub
 
@@ -666,7 +664,7 @@ Partial Public Class TSeriesPCHost
     Private Sub SetVscrollbarMaximum()
 
 
-        If Chart1DisplayOption = Chart1DisOpt.SWR And Chart1DispOptRange(0).Islog = True Then
+        If Chart1DisplayOption = Chart1DisOpt.SWR And Chart1DispOptRange(Chart1DisOpt.SWR).Islog = True Then
             ' Each scale list has one row per step (min, max, grid). The bar runs from 1 to the
             ' row count and is read as Value - 1, so a list with 8 rows gives Maximum 8 and row
             ' indexes 0..7. LargeChange is 1, so Maximum itself is reachable.
@@ -714,7 +712,7 @@ Partial Public Class TSeriesPCHost
         Try
             'Set Auto scale off
             Chart1ScaleStruct.IsAutoScale = False
-            If Chart1DisplayOption = Chart1DisOpt.SWR And Chart1DispOptRange(0).Islog = True Then
+            If Chart1DisplayOption = Chart1DisOpt.SWR And Chart1DispOptRange(Chart1DisOpt.SWR).Islog = True Then
                 ' After a switch between display options, Value may still belong to a longer list,
                 ' so it is clamped before it is used as a row index.
                 If VScrollBar1.Value > SWR_Log_ScaleValue_List.GetUpperBound(0) + 1 Then
